@@ -240,9 +240,7 @@ Public Class clsMail
     Function SeparaEmail(ByRef sEmail As String, ByRef sLista As String) As Boolean
         Dim existeSeparador As Boolean = True
         Dim nPos As Integer = sLista.IndexOf(";")
-        ' Position 0 (text starting with ";") is handled like no separator, so the whole remaining
-        ' text becomes a single entry.
-        If nPos <= 0 Then
+        If nPos < 0 Then
             sEmail = sLista
             sLista = ""
             existeSeparador = False
