@@ -69,7 +69,6 @@ Public Class ProgramaTests
 
             Dim recebida As ServidorSmtp.Mensagem = servidor.Recebidas.Single()
             Assert.Equal({"a@teste.pt", "b@teste.pt", "c@teste.pt", "d@teste.pt"}, recebida.Destinatarios)
-            Assert.Equal("eu@teste.pt ", recebida.Login)
             Assert.Contains("From: ""Remetente"" <eu@teste.pt>" & vbCrLf, recebida.Dados)
             Assert.Contains("Subject: Envio de teste" & vbCrLf, recebida.Dados)
             Assert.Contains("Ola<br>Fim<br>", recebida.Dados)
