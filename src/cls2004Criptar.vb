@@ -29,7 +29,6 @@ Public Class cls2004Criptar
     Public Sub DoEncrypta(ByVal sTexto As String, ByVal sChave As String)
         Using aes As Aes = CriarCifra(sChave), cifra As ICryptoTransform = aes.CreateEncryptor()
             Dim dados As Byte() = Text.Encoding.UTF8.GetBytes(sTexto)
-            m_Texto = sTexto
             m_CodigoSeguranca = Convert.ToBase64String(cifra.TransformFinalBlock(dados, 0, dados.Length))
         End Using
     End Sub
