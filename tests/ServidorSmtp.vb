@@ -49,7 +49,7 @@ Public Class ServidorSmtp
                         ElseIf linha = "DATA" Then
                             escritor.WriteLine("354 ok")
                             linha = leitor.ReadLine()
-                            Do Until linha = "."
+                            Do Until linha Is Nothing OrElse linha = "."
                                 m.Dados &= linha & vbCrLf
                                 linha = leitor.ReadLine()
                             Loop
