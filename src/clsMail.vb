@@ -353,7 +353,7 @@ Public Class clsMail
                         estado = True
                         With smtpMail
                             .Host = m_SMTP_Envio
-                            .Credentials = New System.Net.NetworkCredential(m_SMTP_User, SMTP_Senha + "SS")
+                            .Credentials = New System.Net.NetworkCredential(m_SMTP_User, SMTP_Senha)
                             .EnableSsl = m_EnableSSL
                             ' When UsePort is False, the port is left as SmtpClient already has
                             ' it.
@@ -367,6 +367,7 @@ Public Class clsMail
                         estado = False
                     End Try
                 End If
+                msg.Dispose()
 
             Catch smtEx As SmtpFailedRecipientsException
                 m_Mensagem = "ERRO no Receptor:" & smtEx.Message
@@ -385,8 +386,7 @@ Public Class clsMail
     End Function
 
     ''' <summary>
-    ''' Same flow as EnviarEmail, except that the password is passed as given and DeliveryMethod is
-    ''' set to Network.
+    ''' Same flow as EnviarEmail, except that DeliveryMethod is set to Network.
     ''' </summary>
     Public Function EnviarEmailv2Old() As Boolean
 
@@ -487,6 +487,7 @@ Public Class clsMail
                         estado = False
                     End Try
                 End If
+                msg.Dispose()
 
             Catch smtEx As SmtpFailedRecipientsException
                 m_Mensagem = "ERRO no Receptor:" & smtEx.Message

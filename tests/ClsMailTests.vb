@@ -1,5 +1,5 @@
 ''' <summary>
-''' clsMail.EnviarEmailv2 and cls2004Criptar called in process, against the tests' SMTP receiver.
+''' clsMail's send methods and cls2004Criptar called in process, against the tests' SMTP receiver.
 ''' </summary>
 Public Class ClsMailTests
     Implements IDisposable
@@ -69,6 +69,16 @@ Public Class ClsMailTests
         Assert.Contains("Content-Type: text/plain;", dados)
         Assert.Contains(vbCrLf & vbCrLf & "Ola" & vbCrLf & "Fim" & vbCrLf, dados)
         File.Delete(corpo)
+    End Sub
+
+    <Fact>
+    Public Sub EnviarEmail_SenhaTalComoDada()
+        Dim mail As SSSendM.clsMail = NovoMail()
+        mail.SMTP_Senha = "segredo"
+        mail.AddTO("a@teste.pt")
+
+        Assert.True(mail.EnviarEmail(), mail.Mensagem)
+        Assert.Equal("eu@teste.pt segredo", servidor.Recebidas.Single().Login)
     End Sub
 
     <Fact>
