@@ -109,10 +109,13 @@ Module Modulo
                     Case "SSL"
                         mail.EnableSSL = (tValor.ToUpper = "S")
                     Case "PORT"
-                        If CInt(tValor) > 0 Then
-                            mail.UsePort = True
-                            mail.SendPort = CInt(tValor)
-                        End If
+                        Try
+                            If CInt(tValor) > 0 Then
+                                mail.UsePort = True
+                                mail.SendPort = CInt(tValor)
+                            End If
+                        Catch ex As Exception
+                        End Try
                     Case "OFF"
                         'off message
                         Try
@@ -187,7 +190,7 @@ Module Modulo
         Dim ok As Boolean
         Dim tmp As Integer
 
-        ok = (p.Substring(0, 1) = "/")
+        ok = p.StartsWith("/")
         tmp = p.IndexOf(":")
 
         If ok Then
