@@ -52,11 +52,11 @@ Module Modulo
         ' CLASS MAIL
         '//////////////////////
 
-        mail = New SSSendM.clsMail
+        mail = New clsMail
         Dim tChave As String = ""
         Dim tValor As String = ""
-        Dim LastErroS As String = ""
-        Dim LastErroV As String = ""
+        Dim tTab As String = ""
+        Dim tDocID As String = ""
 
         Dim cmdline As String = arg.Item(0)
 
@@ -103,9 +103,9 @@ Module Modulo
                     Case "HTML"
                         mail.MsgIsHTML = (tValor.ToUpper <> "N")
                     Case "TAB"
-                        LastErroS = tValor
+                        tTab = tValor
                     Case "DOCID"
-                        LastErroV = tValor
+                        tDocID = tValor
                     Case "SSL"
                         mail.EnableSSL = (tValor.ToUpper = "S")
                     Case "PORT"
@@ -135,7 +135,7 @@ Module Modulo
         End If
 
         Try
-            IO.File.Delete(Application.StartupPath & "\EM" & LastErroS & "_D" & LastErroV & ".txt")
+            IO.File.Delete(Application.StartupPath & "\EM" & tTab & "_D" & tDocID & ".txt")
         Catch ex As Exception
 
         End Try
@@ -159,18 +159,18 @@ Module Modulo
                     msg.Close()
                 End If
 
-                If LastErroV.Length > 0 Then
+                If tDocID.Length > 0 Then
                     Try
-                        IO.File.Delete(Application.StartupPath & "\T" & LastErroS & "_D" & LastErroV & ".txt")
+                        IO.File.Delete(Application.StartupPath & "\T" & tTab & "_D" & tDocID & ".txt")
                     Catch ex As Exception
 
                     End Try
                 End If
             Else
 
-                If LastErroV.Length > 0 Then
+                If tDocID.Length > 0 Then
                     Try
-                        IO.File.WriteAllText(Application.StartupPath & "\EM" & LastErroS & "_D" & LastErroV & ".txt", msgEString, System.Text.Encoding.UTF8)
+                        IO.File.WriteAllText(Application.StartupPath & "\EM" & tTab & "_D" & tDocID & ".txt", msgEString, System.Text.Encoding.UTF8)
                     Catch ex As Exception
 
                     End Try
@@ -188,17 +188,17 @@ Module Modulo
 
     Private Function Argumento(ByVal p As String, ByRef Chave As String, ByRef Valor As String) As Boolean
         Dim ok As Boolean
-        Dim tmp As Integer
+        Dim nPos As Integer
 
         ok = p.StartsWith("/")
-        tmp = p.IndexOf(":")
+        nPos = p.IndexOf(":")
 
         If ok Then
-            If tmp < 0 Then
+            If nPos < 0 Then
                 ok = False
             Else
-                Chave = p.Substring(1, tmp - 1).ToUpper()
-                Valor = p.Substring(tmp + 1)
+                Chave = p.Substring(1, nPos - 1).ToUpper()
+                Valor = p.Substring(nPos + 1)
             End If
         End If
 
