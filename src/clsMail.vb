@@ -306,8 +306,7 @@ Public Class clsMail
                 Dim smtpMail As New SmtpClient(SMTP_Envio)
                 ' SMTP_User serves both as the From address and as the login name.
                 Dim enderecoFromMail As New MailAddress(SMTP_User, SMTP_NameUser)
-                Dim msg As MailMessage = Nothing
-                msg = New MailMessage
+                Dim msg As New MailMessage
 
                 msg.From = enderecoFromMail
 
@@ -338,7 +337,7 @@ Public Class clsMail
                 Try
                     Dim i As Integer
                     For i = 0 To m_FileAttach.Count - 1
-                        Dim att As New System.Net.Mail.Attachment(m_FileAttach(i))
+                        Dim att As New Attachment(m_FileAttach(i))
                         msg.Attachments.Add(att)
                     Next
                 Catch Exce As Exception
@@ -379,10 +378,10 @@ Public Class clsMail
                 m_Mensagem = "ERRO SMTP:" & smte.Message
                 estado = False
             End Try
-            Result = estado
+            result = estado
         End If
 
-        Return Result
+        Return result
     End Function
 
     ''' <summary>
@@ -428,8 +427,7 @@ Public Class clsMail
             Try
                 Dim smtpMail As New SmtpClient(SMTP_Envio)
                 Dim enderecoFromMail As New MailAddress(SMTP_User, SMTP_NameUser)
-                Dim msg As MailMessage = Nothing
-                msg = New MailMessage
+                Dim msg As New MailMessage
 
                 msg.From = enderecoFromMail
 
@@ -460,7 +458,7 @@ Public Class clsMail
                 Try
                     Dim i As Integer
                     For i = 0 To m_FileAttach.Count - 1
-                        Dim att As New System.Net.Mail.Attachment(m_FileAttach(i))
+                        Dim att As New Attachment(m_FileAttach(i))
                         msg.Attachments.Add(att)
                     Next
                 Catch Exce As Exception
@@ -499,10 +497,10 @@ Public Class clsMail
                 m_Mensagem = "ERRO SMTP:" & smte.Message
                 estado = False
             End Try
-            Result = estado
+            result = estado
         End If
 
-        Return Result
+        Return result
     End Function
 
     ''' <summary>
@@ -695,7 +693,7 @@ Public Class clsMail
                         Return False
                     End If
 
-                    log.AppendLine("To válidos  : " & msg.[To].Count.ToString())
+                    log.AppendLine("To válidos  : " & msg.To.Count.ToString())
                     log.AppendLine("Cc válidos  : " & msg.CC.Count.ToString())
                     log.AppendLine("Bcc válidos : " & msg.Bcc.Count.ToString())
 
